@@ -6,6 +6,7 @@ using System.Text;
 using System.Diagnostics;
 using System.Security.Principal;
 using System.IO;
+using System.Runtime.CompilerServices;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using MKV_Buddy2___ToolBox.My;
@@ -134,6 +135,9 @@ namespace MKV_Buddy2___ToolBox
         /// </summary>
         /// <param name="sender">Sender of the event</param>
         /// <param name="e">Message arguments</param>
+        // Output and error lines arrive on two threads; one at a time keeps every line in the
+        // debug log and the last printed line consistent.
+        [MethodImpl(MethodImplOptions.Synchronized)]
         private static void TrueImageStdOutputHandler(object sender, DataReceivedEventArgs e)
         {
             // Data is null once a stream closes; it is turned into an empty line so the parsers

@@ -3,7 +3,7 @@
 ''' images are collected for embedding, and both .jpg and .png are tried. For movies, FileCover
 ''' names the cover source. Series always use poster.jpg.
 ''' </summary>
-Class Einstellungen
+Public Class Einstellungen
     Public FileBackdrop As String
     Public FileCover As String
     Public FileMovieSetPoster As String

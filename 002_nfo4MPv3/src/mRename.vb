@@ -73,13 +73,13 @@ Module mRename
     strFolder = strFolder.Replace("&amp;", "&")
 
     Dim strFolderSub As String = ""
-    ' A backslash splits the pattern: the part before the first one renames the folder beside the
-    ' current one, and the part after the last one names the files, e.g. "{title}
-    ' ({year})\{title}".
-    If strFolder.IndexOf("\", StringComparison.OrdinalIgnoreCase) > -1 Then
+    ' A directory separator splits the pattern: the part before the first one renames the folder
+    ' beside the current one, and the part after the last one names the files, e.g. "{title}
+    ' ({year})/{title}".
+    If strFolder.IndexOf(IO.Path.DirectorySeparatorChar) > -1 Then
       'Storreihenfolge in Bereiche trennen
-      strFolderSub = strFolder.Substring(0, strFolder.IndexOf("\"))
-      strFolderSub = IO.Path.Combine(strPath.Substring(0, strPath.LastIndexOf("\", StringComparison.OrdinalIgnoreCase)), CheckFileFolder(strFolderSub))
+      strFolderSub = strFolder.Substring(0, strFolder.IndexOf(IO.Path.DirectorySeparatorChar))
+      strFolderSub = IO.Path.Combine(strPath.Substring(0, strPath.LastIndexOf(IO.Path.DirectorySeparatorChar)), CheckFileFolder(strFolderSub))
       strFolder = CheckFileFolder(strFolder.Substring(strFolder.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1))
     End If
 

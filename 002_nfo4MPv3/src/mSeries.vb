@@ -51,13 +51,13 @@ Module mSeries
 
     ToDoTVShow.loSerien_Ordner = (From strDir As String In ToDoTVShow.loSerien_Ordner.ToArray
                                 Where IgnoreFolder(strDir) = False
-                                Where strDir.ToLower.Contains("\" & Einst.FolderSeason.ToLower & " ") = False).ToList
+                                Where strDir.ToLower.Contains(IO.Path.DirectorySeparatorChar & Einst.FolderSeason.ToLower & " ") = False).ToList
 
     ' With no qualifying subfolder, the chosen folder itself is the show, unless it is a season
     ' folder.
     If ToDoTVShow.loSerien_Ordner.Count = 0 Then
       'vielleich wurde ein Folder-Season ausgewählt.
-      If strFolder.ToLower.Contains("\" & Einst.FolderSeason.ToLower & " ") = False Then
+      If strFolder.ToLower.Contains(IO.Path.DirectorySeparatorChar & Einst.FolderSeason.ToLower & " ") = False Then
         ToDoTVShow.loSerien_Ordner.Add(strFolder)
       End If
     End If
@@ -70,7 +70,7 @@ Module mSeries
     For Each strFolder In ToDoTVShow.loSerien_Ordner
 
       ' The show name is the last path segment, which is used for the name search.
-      ToDoTVShow.Name = strFolder.Substring(strFolder.LastIndexOf("\", StringComparison.Ordinal) + 1)
+      ToDoTVShow.Name = strFolder.Substring(strFolder.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
       ToDoTVShow.Folder = strFolder
       ToDoTVShow.Language = strLang
       Stat.ToDo = "GRABBING"

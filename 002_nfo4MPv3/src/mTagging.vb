@@ -37,7 +37,7 @@ Module mTagging
     ''' Makes cover.jpg and small_cover.jpg and lists every image file in strFolder that should
     ''' become an attachment.
     ''' </summary>
-    Public Function Generate_MKVTag(ByVal strFolder As String, isMovie As Boolean) As List(Of String)
+    Public Function Generate_MKVTag(ByVal strFolder As String, Optional isMovie As Boolean = False) As List(Of String)
         Generate_MKVTag = New List(Of String)
         Dim strCover As String = IO.Path.Combine(strFolder, Einst.FileCover)
         Dim strCoverT As String = IO.Path.Combine(strFolder, "cover.jpg")
