@@ -169,6 +169,7 @@ Module mMovies
           For i As Integer = 0 To TagToSet.Files_Movie.Count - 1
             TagToSet.Files_Movie(i) = IO.Path.Combine(strPath, IO.Path.GetFileName(TagToSet.Files_Movie(i)))
           Next
+          If Not TagToSet.File_Movie_Chapter = "" Then TagToSet.File_Movie_Chapter = IO.Path.Combine(strPath, "chapters.txt")
 
 
           SetTag_File(strFile, TagToSet)
