@@ -56,9 +56,13 @@ Module mFunctions
         Return String.Concat(strName.Where(Function(c) Not Char.IsControl(c))).Trim
     End Function
 
+    ''' <summary>
+    ''' An info file may hold several documents, one per episode of the file, so they are read
+    ''' inside one root: each document element becomes a row of its table.
+    ''' </summary>
     Public Function Xml2DS(ByVal strXML As String) As DataSet
         Dim ds As New DataSet
-        ds.ReadXml(New IO.StringReader(strXML))
+        ds.ReadXml(New IO.StringReader("<root>" & Text.RegularExpressions.Regex.Replace(strXML, "<\?xml[^>]*\?>", "") & "</root>"))
         Return ds
     End Function
 

@@ -210,8 +210,11 @@ Module mSeries
 
   Private Sub GetEpisodes(ByVal TVShow As cVideo, ByVal loSerie_Dateien As List(Of String), ByVal TVSerie As cTVSerie, ByVal MKVTag As cMKVTag)
     Dim strFile_Processed As String
+    ' A rename may move the season folder; the files listed from it follow it.
+    Dim strMovedFrom As String = "", strMovedTo As String = ""
 
     For Each strFile In loSerie_Dateien
+      If Path.GetDirectoryName(strFile) = strMovedFrom Then strFile = Path.Combine(strMovedTo, Path.GetFileName(strFile))
       Dim strPoster As String = Path.Combine(Path.GetDirectoryName(strFile), Path.GetFileNameWithoutExtension(strFile) & ".jpg")
       Stat.Percent += Stat.OnePercent / loSerie_Dateien.Count
       strFile_Processed = IO.Path.GetFileNameWithoutExtension(strFile)
@@ -315,9 +318,9 @@ Module mSeries
         If IO.File.Exists(NFO_Name) Then
           strXML = IO.File.ReadAllText(NFO_Name)
           ' A multi-episode file holds several episode documents in one .nfo, so a <root> wrapper
-          ' is added to load them as one XML document. Lines are split on CRLF only, and files
+          ' is added to load them as one XML document. Lines are split on CRLF or LF, and files
           ' with fewer than two lines are not parsed.
-          Dim lo = (From l As String In strXML.Split(New String() {Chr(13) & Chr(10)}, StringSplitOptions.None) Select l).ToList
+          Dim lo = (From l As String In strXML.Split(New String() {Chr(13) & Chr(10), Chr(10)}, StringSplitOptions.None) Select l).ToList
           If lo.Count >= 2 Then
             lo.Insert(2, "<root>")
             lo.Add("</root>")
@@ -346,7 +349,12 @@ Module mSeries
             Next
           End If
         End If
+        Dim strOldFolder As String = Path.GetDirectoryName(strFile)
         strFile = Rename(strFile, Einst.RenameTvShow)
+        If Path.GetDirectoryName(strFile) <> strOldFolder Then
+          strMovedFrom = strOldFolder
+          strMovedTo = Path.GetDirectoryName(strFile)
+        End If
         ' Polls every 25 ms, with no upper limit, until the renamed file is visible.
         Do Until File.Exists(strFile)
           System.Threading.Thread.Sleep(25)
