@@ -1,14 +1,10 @@
 Public Class StartTests
     <Fact>
     Public Sub EmptyFolderEndsCleanlyAndStaysEmpty()
-        Dim dir As String = Directory.CreateTempSubdirectory("nfo").FullName
-        Try
-            Dim output As String = Run("--type:movies ""--folder:" & dir & """")
-            Assert.Contains("0 file(s) found", output)
-            Assert.DoesNotContain("Exception", output)
-            Assert.Empty(Directory.GetFileSystemEntries(dir))
-        Finally
-            Directory.Delete(dir, True)
-        End Try
+        Dim dir As String = TempDir()
+        Dim output As String = Exec("xvfb-run", "-a mono """ & Built("002_nfo4MPv3/src", "nfo4MPv3.exe") & """ --type:movies ""--folder:" & dir & """")
+        Assert.Contains("0 file(s) found", output)
+        Assert.DoesNotContain("Exception", output)
+        Assert.Empty(Directory.GetFileSystemEntries(dir))
     End Sub
 End Class
