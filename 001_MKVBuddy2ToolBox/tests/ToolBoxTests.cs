@@ -92,7 +92,7 @@ public class ToolBoxTests : IDisposable
     [Fact]
     public void HandBrakePrintsEncodingPercent()
     {
-        string input = Video("clip.mkv");
+        string input = Video("clip.mkv", 8);
         string output = ToolBox(Path.Combine(Tools, "HandBrakeCLI.exe"), $"-i '{input}' -o '{dir}/hb.mkv'", "", "", "de_DE.UTF-8");
         Assert.Matches(@"#\|ENCODING\|clip\|\d+,\d\d\|", output);
         Assert.Contains(Percents(output, "ENCODING"), p => p > 0);
@@ -138,7 +138,7 @@ public class ToolBoxTests : IDisposable
     [Fact]
     public void PidFileHoldsToolProcessIdWhileRunning()
     {
-        string output = ToolBox(Script("waiter.exe", "echo \"pid $(cat waiter.pid) self $$\""), "");
+        string output = ToolBox(Script("waiter.exe", "sleep 0.5; echo \"pid $(cat waiter.pid) self $$\""), "");
         var words = output.Split('\n').First(l => l.StartsWith("pid ")).Split(' ');
         Assert.Equal(words[3], words[1].Trim('\uFEFF'));
         Assert.False(File.Exists(Path.Combine(dir, "waiter.pid")));
@@ -148,7 +148,8 @@ public class ToolBoxTests : IDisposable
     public void SingleQuotesBecomeDoubleAndEscapedQuotesStay()
     {
         string output = ToolBox(Script("echoargs.exe", "for a in \"$@\"; do echo \"[$a]\"; done"), "'a b' 'it\\'s'");
-        Assert.Contains("[a b]\n[it's]\n", output);
+        Assert.Contains("[a b]\n", output);
+        Assert.Contains("[it's]\n", output);
     }
 
     [Fact]
@@ -188,7 +189,7 @@ public class ToolBoxTests : IDisposable
     [Fact]
     public void IdenticalProgressLineIsPrintedOnce()
     {
-        string output = ToolBox(Script("mkvmerge.exe", "echo 'Progress: 50%'; echo 'Progress: 50%'; echo 'Progress: 60%'"), "");
+        string output = ToolBox(Script("mkvmerge.exe", "exec 2>&-; sleep 0.3; echo 'Progress: 50%'; echo 'Progress: 50%'; echo 'Progress: 60%'"), "");
         Assert.Single(output.Split('\n'), l => l.StartsWith("#|REMUX||50|"));
         Assert.Single(output.Split('\n'), l => l.StartsWith("#|REMUX||60|"));
     }

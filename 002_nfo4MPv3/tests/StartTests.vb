@@ -1,3 +1,4 @@
+<Collection("web")>
 Public Class StartTests
     <Fact>
     Public Sub EmptyFolderEndsCleanlyAndStaysEmpty()

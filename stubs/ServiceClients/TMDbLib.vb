@@ -242,9 +242,7 @@ Namespace TMDbLib.Objects.TvShows
     End Class
 
     Public Class Cast
-        Public Property Name As String
-        Public Property Character As String
-        Public Property ProfilePath As String
+        Inherits Movies.Cast
     End Class
 
     Public Class SearchTvSeason
