@@ -236,7 +236,7 @@ namespace MKV_Buddy2___ToolBox
                 cOP.Percent = GetIndexOf(strLine, ",", " ").Replace(".", ",");
                 if (Information.IsNumeric((object)cOP.Percent))
                 {
-                    cOP.Percent_Value = Conversions.ToDouble(cOP.Percent);
+                    cOP.Percent_Value = double.Parse(cOP.Percent.Replace(",", "."), System.Globalization.CultureInfo.InvariantCulture);
                 }
 
                 cOP.FPS = GetIndexOf(strLine, "(", " fps,");

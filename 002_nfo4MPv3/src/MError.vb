@@ -86,8 +86,8 @@ Module MError
 
         End Try
         Dim Writer As New System.Xml.Serialization.XmlSerializer(obj.GetType)
-        Dim file As System.IO.FileStream = System.IO.File.Create(Filename)
-        Writer.Serialize(file, obj)
-        file.Close()
+        Using file As System.IO.FileStream = System.IO.File.Create(Filename)
+            Writer.Serialize(file, obj)
+        End Using
     End Sub
 End Module

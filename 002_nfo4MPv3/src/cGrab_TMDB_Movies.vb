@@ -106,7 +106,7 @@ Class cGrab_TMDB_Movies
 
         Movie.ExtraInfo = SplitMovie.Extrainfos
 
-        If Not Movie.Collection = "" Then Movie.SortTitle = Movie.Collection & Movie.Year & "-" & CDate(Movie.Aired).Month.ToString("00")
+        If Not Movie.Collection = "" Then Movie.SortTitle = Movie.Collection & Movie.Year & If(IsDate(Movie.Aired), "-" & CDate(Movie.Aired).Month.ToString("00"), "")
         Return Movie
     End Function
 

@@ -224,7 +224,7 @@ Class cGrab_TVDB
                 For Each _episode As TheTVDBSharp.Models.Episode In result.Episodes
                     If _season.SeasonNumber = _episode.SeasonNumber Then
 
-                        _season.Images.Poster = GetImage(result.Banners, eBannerType.Season, strLanguage)
+                        _season.Images.Poster = GetImage(result.Banners, eBannerType.Season, strLanguage, _season.SeasonNumber)
                         _season.Images.Banner = GetImage(result.Banners, eBannerType.Banner, strLanguage)
 
                         Dim _tmpEpisode As New cVideo_Season_Episode
@@ -261,11 +261,12 @@ Class cGrab_TVDB
     ''' <param name="Banners"></param>
     ''' <param name="BannerType">Season/Series</param>
     ''' <param name="strLanguage">Language</param>
+    ''' <param name="intSeason">The season a season image must belong to</param>
     ''' <returns>Remote Path</returns>
     ''' <remarks></remarks>
     Private Function GetImage(Banners As IReadOnlyCollection(Of TheTVDBSharp.Models.Banner), _
                     BannerType As eBannerType, _
-                    strLanguage As String) As String
+                    strLanguage As String, Optional intSeason As Integer = -1) As String
         Dim _imlist As New List(Of cBannerImage)
 
         For Each BannerImage As TheTVDBSharp.Models.Banner In Banners
@@ -274,7 +275,7 @@ Class cGrab_TVDB
             ' For a banner with no language, the nullable comparison gives Nothing, which If
             ' treats as False, so that banner is skipped.
             If CType(BannerImage.Language, Int32?) = GetLanguage(strLanguage) Then
-                If BannerType = eBannerType.Season AndAlso TypeOf BannerImage Is TheTVDBSharp.Models.SeasonBanner Then
+                If BannerType = eBannerType.Season AndAlso TypeOf BannerImage Is TheTVDBSharp.Models.SeasonBanner AndAlso CType(BannerImage, TheTVDBSharp.Models.SeasonBanner).Season = intSeason Then
                     tmpBanner.RemotePath = SetImage(BannerImage.RemotePath)
                     tmpBanner.Language = BannerImage.Language.ToString
                 End If
@@ -293,7 +294,7 @@ Class cGrab_TVDB
         ' Retries once with "en". Because that maps to English, the second call cannot recurse
         ' again and returns "" when nothing matches.
         If _imlist.Count = 0 AndAlso Not GetLanguage(strLanguage) = TheTVDBSharp.Models.Language.English Then
-            Return GetImage(Banners, BannerType, "en")
+            Return GetImage(Banners, BannerType, "en", intSeason)
         ElseIf _imlist.Count = 0 Then
             Return ""
         Else

@@ -159,12 +159,12 @@ Module mGrabbing
                     ' Seasons and episodes missing from TMDb are added from TVDB first, so the
                     ' fill step can then match every episode by number.
                     tvShow_Full = AddMissingSeasonEpisode(tvShow_Full_TVDB, tvShow_Full)
-                    tvShow_Full = FillMissingSeasonEpisode(tvShow_Full, tvShow_Full_TVDB)
+                    tvShow_Full = FillMissingSeasonEpisode(tvShow_Full, tvShow_Full_TVDB, strLanguage)
                     If SCli.Debug <> "" Then Serialize(String.Format("TMDB-TVDB-{0}.xml", TVShow.Name), tvShow_Full)
                 End If
             Case eDatabases.TVDB
                 tvShow_Full = TVDB.GetTVShow(TVShow.ID, strLanguage)
-                Dim tvShow_Full_No_Language As cVideo = TVDB.GetTVShow(TVShow.ID, strLanguage)
+                Dim tvShow_Full_No_Language As cVideo = TVDB.GetTVShow(TVShow.ID, "en")
                 If SCli.Debug <> "" Then Serialize(String.Format("TVDB-{0}-{1}.xml", strLanguage.ToUpper, TVShow.Name), tvShow_Full)
 
                 If Not tvShow_Full.idTVDB = "" Then
@@ -177,9 +177,9 @@ Module mGrabbing
                         'Add missing from TMDb directly
                         tvShow_Full = AddMissingSeasonEpisode(tvShow_Full_TMDB, tvShow_Full)
                         'Fill empty from TMDb
-                        tvShow_Full = FillMissingSeasonEpisode(tvShow_Full, tvShow_Full_TMDB)
+                        tvShow_Full = FillMissingSeasonEpisode(tvShow_Full, tvShow_Full_TMDB, strLanguage)
                         'Fill empty from TVDB
-                        tvShow_Full = FillMissingSeasonEpisode(tvShow_Full, tvShow_Full_No_Language)
+                        tvShow_Full = FillMissingSeasonEpisode(tvShow_Full, tvShow_Full_No_Language, strLanguage)
                         If SCli.Debug <> "" Then Serialize(String.Format("TVDB-TMDB-{0}.xml", TVShow.Name), tvShow_Full)
                     End If
                 End If
@@ -322,7 +322,7 @@ Module mGrabbing
         Try
             ' Any failure to open or decode the file, including a missing file, reports False.
             Using fs As Stream = File.OpenRead(strFile)
-                Image.FromStream(fs)
+                Image.FromStream(fs).Dispose()
             End Using
             Return True
         Catch ex As Exception
@@ -375,14 +375,14 @@ Module mGrabbing
     ''' Returns Video1 after filling empty plots, names and credits, and empty DVD numbers, from the
     ''' same-numbered episodes of Video2.
     ''' </summary>
-    Private Function FillMissingSeasonEpisode(ByVal Video1 As cVideo, ByVal Video2 As cVideo) As cVideo
+    Private Function FillMissingSeasonEpisode(ByVal Video1 As cVideo, ByVal Video2 As cVideo, ByVal strLanguage As String) As cVideo
         Dim blnSearchForEnglish As Boolean = False
         For Each Season In Video1.Seasons
             For Each Episode In Season.Episodes
                 ' The English check runs inside this loop, so when SeriesIgnoreEpisodeNames is
-                ' empty no plot is cleared here. It does not depend on the requested language.
+                ' empty no plot is cleared here. English plots stay when English is requested.
                 For Each ignore In Einst.SeriesIgnoreEpisodeNames
-                    If isEnglish(Episode.Plot) Then
+                    If Not strLanguage.ToLower = "en" AndAlso isEnglish(Episode.Plot) Then
                         Episode.Plot = ""
                         Episode.EpisodeName = ""
                     End If
@@ -488,8 +488,10 @@ Module mGrabbing
     End Function
 
     Private Function SHA1StringHash(ByVal strString As String) As String
-        Dim SHA1 As New SHA1CryptoServiceProvider()
-        Dim bytes As Byte() = SHA1.ComputeHash(Encoding.ASCII.GetBytes(strString))
+        Dim bytes As Byte()
+        Using SHA1 As New SHA1CryptoServiceProvider()
+            bytes = SHA1.ComputeHash(Encoding.UTF8.GetBytes(strString))
+        End Using
         SHA1StringHash = ""
         For i As Integer = 0 To bytes.Length - 1
             ' Hex drops leading zeros, so PadLeft keeps every byte at two digits and the hash at
@@ -542,6 +544,7 @@ Module mGrabbing
     ''' </summary>
     Private Function Vergleichen(ByVal string1 As String, ByVal string2 As String) As Double
         Dim EmptyWords As Integer = 0
+        Dim EmptyWords2 As Integer = 0
         Dim Prozent As Double = 0
         Dim Found As Integer = 0
         Dim isYear As Boolean = True
@@ -569,7 +572,7 @@ Module mGrabbing
             Return 0
         Else
             ' Splitting on single spaces turns double spaces into empty entries. These are counted
-            ' in EmptyWords and taken off the divisor.
+            ' per list in EmptyWords and EmptyWords2 and taken off that list's length.
             Dim aWort1() = Split(string1.Trim.ToUpper, " ")
             Dim aWort2() = Split(string2.Trim.ToUpper, " ")
             For i = 0 To aWort1.Length - 1
@@ -589,15 +592,15 @@ Module mGrabbing
                 End If
             Next
             For j = 0 To aWort2.Length - 1
-                If aWort2(j) = "" = True Then EmptyWords += 1
+                If aWort2(j) = "" = True Then EmptyWords2 += 1
             Next
             If aWort1.Length >= aWort2.Length Then
                 If aWort1.Length - EmptyWords > 0 Then
                     Prozent = (Found * 100) / (aWort1.Length - EmptyWords)
                 End If
             Else
-                If aWort2.Length - EmptyWords > 0 Then
-                    Prozent = (Found * 100) / (aWort2.Length - EmptyWords)
+                If aWort2.Length - EmptyWords2 > 0 Then
+                    Prozent = (Found * 100) / (aWort2.Length - EmptyWords2)
                 End If
             End If
             ' A name that is a prefix of the other scores at least 80, which always clears the 75

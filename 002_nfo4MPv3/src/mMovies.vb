@@ -223,7 +223,7 @@ Module mMovies
       Result.Year = strFilm.Substring(strFilm.LastIndexOf("(", StringComparison.OrdinalIgnoreCase) + 1, 4)
       ' A year of 0 counts as no year and leaves the name as it is.
       If Result.Year > 0 Then
-        Result.Name = strFilm.Substring(0, strFilm.LastIndexOf("(", StringComparison.OrdinalIgnoreCase)).Trim
+        Result.Name = Result.Name.Substring(0, Result.Name.LastIndexOf("(", StringComparison.OrdinalIgnoreCase)).Trim
       Else
         Result.Year = 0
       End If

@@ -4,7 +4,7 @@ Module mRename
   ''' <summary>
   ''' Renames the video and every file sharing its base name after the pattern, filling {column}
   ''' placeholders from the .nfo file. It returns the new video path, or strFile unchanged when
-  ''' renaming is off, no .nfo exists or the pattern yields nothing.
+  ''' renaming is off, no .nfo exists, the pattern yields nothing or the video cannot be moved.
   ''' </summary>
   Friend Function Rename(ByVal strFile As String, ByVal strSchema As String) As String
 
@@ -29,8 +29,9 @@ Module mRename
         For inti As Integer = 0 To ds.Tables("movie").Columns.Count - 1
           Dim strColumn As String = ds.Tables("movie").Columns.Item(inti).ColumnName
           Dim strValue As String = ds.Tables("movie").Rows(0).Item(strColumn)
-          strFolder = Regex.Replace(strFolder, "{" & strColumn & "}", strValue, RegexOptions.IgnoreCase)
+          strFolder = Regex.Replace(strFolder, "{" & strColumn & "}", strValue.Replace("$", "$$"), RegexOptions.IgnoreCase)
         Next
+        strFolder = CheckFileFolder(strFolder)
 
       Case DsCheck(ds, "episodedetails", "")
 
@@ -60,7 +61,7 @@ Module mRename
             If strColumn.ToLower = "episode" Then strValue = Format(CInt(strValue), strValFormat)
           End If
 
-          strFolder = Regex.Replace(strFolder, "{" & strColumn & "}", strValue, RegexOptions.IgnoreCase)
+          strFolder = Regex.Replace(strFolder, "{" & strColumn & "}", strValue.Replace("$", "$$"), RegexOptions.IgnoreCase)
         Next
 
         strFolder = Regex.Replace(strFolder, "{Folder_Season}", MMain.Einst.FolderSeason, RegexOptions.IgnoreCase)
@@ -88,8 +89,11 @@ Module mRename
 
     ' Dateien umbenennen / verschieben
     For Each strFileName As String In IO.Directory.GetFiles(strPath, IO.Path.GetFileNameWithoutExtension(strFile) & ".*")
-      ' A file whose target name already exists is skipped, and a failed move is ignored.
-      If Not IO.File.Exists(IO.Path.Combine(strPath, strFolder & IO.Path.GetExtension(strFileName))) Then
+      ' Everything after the base name is kept, e.g. ".de.srt".
+      Dim strSuffix As String = IO.Path.GetFileName(strFileName).Substring(IO.Path.GetFileNameWithoutExtension(strFile).Length)
+      ' A file whose target name already exists is skipped. When the video itself cannot be
+      ' moved, its old path is returned.
+      If Not IO.File.Exists(IO.Path.Combine(strPath, strFolder & strSuffix)) Then
         If Not bol_LogBefore Then
           MMain.Stat.ToDo = "RENAMING"
           MMain.Status("Renaming files...", True)
@@ -97,9 +101,10 @@ Module mRename
         End If
         Try
 
-                    Dim strNew As String = IO.Path.Combine(strPath, CheckFileFolder(strFolder & IO.Path.GetExtension(strFileName)))
+                    Dim strNew As String = IO.Path.Combine(strPath, CheckFileFolder(strFolder & strSuffix))
                     IO.File.Move(strFileName, strNew)
         Catch ex As Exception
+          If strFileName = strFile Then strResult = strFile
         End Try
       End If
     Next

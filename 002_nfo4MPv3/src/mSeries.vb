@@ -38,7 +38,7 @@ Module mSeries
     For Each strDir In lo
       For Each strDirFile In ToDoTVShow.loSerien_Dateien
         ' A folder is kept only if at least one video file lies somewhere below it.
-        If strDirFile.StartsWith(strDir) Then
+        If strDirFile.StartsWith(strDir & IO.Path.DirectorySeparatorChar) Then
           ToDoTVShow.loSerien_Ordner.Add(strDir)
           Exit For
         End If
@@ -172,7 +172,7 @@ Module mSeries
           For Each strSerienDatei In ToDoTVShow.loSerien_Dateien
             ' Case-insensitive prefix test, so every file below the show folder, including season
             ' subfolders, counts as an episode.
-            If strSerienDatei.ToLower.StartsWith(ToDoTVShow.Folder.ToLower) Then
+            If strSerienDatei.ToLower.StartsWith(ToDoTVShow.Folder.ToLower.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar) Then
               loEpisodes.Add(strSerienDatei)
             End If
           Next
@@ -232,11 +232,12 @@ Module mSeries
         'nur die letzten 2 Zeichen sind numerisch
         strF = strF.Substring(strF.LastIndexOf(" ") + 1)
 
-        If IsNumeric(strF) = True Then
+        ' Only 3 or 4 digits name season and episode, and 4 digits that read as a year (as in the
+        ' film names) are left alone.
+        If IsNumeric(strF) = True AndAlso (strF.Length = 3 OrElse (strF.Length = 4 AndAlso Not (CInt(strF) > 1900 AndAlso CInt(strF) < Now.Year + 2))) Then
           Dim strEpi = "E"
           Dim strSea = "S"
-          ' Worked example: "102" becomes S1E02 and "1203" becomes S12E03. Any other length
-          ' appends only " SE".
+          ' Worked example: "102" becomes S1E02 and "1203" becomes S12E03.
           Select Case strF.Length
             Case 3
               strSea = strSea & strF.Substring(0, 1)

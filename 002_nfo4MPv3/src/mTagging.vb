@@ -202,7 +202,6 @@ Module mTagging
         If IO.File.Exists(IO.Path.Combine(Einst.MKVToolNixPath, "MKVPropEdit.exe")) = True Then
             Dim old_Typ As String = Stat.Typ
             Stat.Typ = "TAGGING"
-            ' This list is empty for .mk3d, so old attachments are never removed from those files.
             Dim ex_Attachment As List(Of String) = SetMKVTag_Identify(strMKVFile)
             'Create Date's bewahren
             Dim FileCreationTime As Date = IO.File.GetCreationTime(strMKVFile)
@@ -287,9 +286,6 @@ Module mTagging
                 Stat.ToDo = "WRITE IMAGES & NFO"
                 ' This run is made even when nothing is to be added.
                 SetMKVTag_Process(IO.Path.Combine(Einst.MKVToolNixPath, "MKVPropEdit.exe"), tmp_newFile)
-
-                ' This pass writes the global tags whatever TaggingSaveTAG is set to.
-                SetMKVTag_Process(IO.Path.Combine(Einst.MKVToolNixPath, "MKVPropEdit.exe"), """" & strMKVFile & """ --tags global:""" & strNewXML & """")
                 If Einst.TaggingKeepFileDate = True Then
                     ' The file dates are restored after the last run, and a failure to set them is
                     ' ignored.
@@ -302,8 +298,8 @@ Module mTagging
                     End Try
                 End If
                 IO.File.Delete(strNewXML)
-                Stat.Typ = old_Typ
             End If
+            Stat.Typ = old_Typ
         End If
     End Sub
 
@@ -345,13 +341,13 @@ Module mTagging
         Application.DoEvents()
     End Sub
     ''' <summary>
-    ''' Returns an empty list for anything but .mkv, when MKVmerge.exe is missing, or when it fails
+    ''' Returns an empty list for anything but .mkv and .mk3d, when MKVmerge.exe is missing, or when it fails
     ''' to start.
     ''' </summary>
     Public Function SetMKVTag_Identify(ByVal strMKVFile As String) As List(Of String)
         SetMKVTag_Identify = New List(Of String)
         Dim tmp_extension As String = IO.Path.GetExtension(strMKVFile).ToLower
-        If tmp_extension <> ".mkv" Then Exit Function
+        If tmp_extension <> ".mkv" AndAlso tmp_extension <> ".mk3d" Then Exit Function
         If IO.File.Exists(IO.Path.Combine(Einst.MKVToolNixPath, "MKVmerge.exe")) = True Then
             Dim x86tvp As New Process
             x86tvp.StartInfo.UseShellExecute = False
@@ -386,6 +382,8 @@ Module mTagging
                         SetMKVTag_Identify.Add(strLine)
                 End Select
             Next
+            x86tvp.WaitForExit()
+            x86tvp.Close()
         End If
     End Function
 

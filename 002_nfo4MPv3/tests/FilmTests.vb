@@ -66,4 +66,31 @@ Public Class FilmTests
         Assert.True(File.Exists(Path.Combine(dir, "Garden Copy (2018)", "clearlogo.png")))
         Assert.Contains("<title>Garden Copy</title>", File.ReadAllText(Path.Combine(dir, "Garden Copy (2018)", "Garden Copy (2018).nfo")))
     End Sub
+
+    <Fact>
+    Public Sub PatternWithoutFolderSideFilesFailedMoveAndTagsSwitchedOff()
+        Dim dir As String = TempDir()
+        Video(Path.Combine(dir, "Origins", "Star Quest Origins.mkv"), 3, "eng")
+        File.WriteAllText(Path.Combine(dir, "Origins", "Star Quest Origins.en.srt"), "en")
+        File.WriteAllText(Path.Combine(dir, "Origins", "Star Quest Origins.de.srt"), "de")
+        Video(Path.Combine(dir, "The.Silent.Harbor.1080p.(2015).mkv"), 3, "eng")
+        Dim program As String = Install()
+        Dim settings As String = Path.Combine(Path.GetDirectoryName(program), "Einstellungen.xml")
+        File.WriteAllText(settings, File.ReadAllText(settings).Replace("<RenameMovie>{title} ({year})/{title} ({year})<", "<RenameMovie>{title} - {plot}<").Replace("<TaggingSaveTAG>true<", "<TaggingSaveTAG>false<"))
+        Run(program, "--type:movies ""--folder:" & dir & """", Web.Port)
+
+        ' A film of a collection with no release date; the colon of its title is left out of the name.
+        Dim origins As String = Path.Combine(dir, "Origins", "Star Quest Origins - The crew meets for the first time")
+        Assert.Contains("<sorttitle>Star Quest Collection</sorttitle>", File.ReadAllText(origins & ".nfo"))
+        Assert.Equal("en", File.ReadAllText(origins & ".en.srt"))
+        Assert.Equal("de", File.ReadAllText(origins & ".de.srt"))
+        Assert.Contains("first time.nfo'", Identify(origins & ".mkv"))
+        Assert.DoesNotContain("Star Quest", Extract(origins & ".mkv", "tags -"))
+
+        ' Dots and ignored words leave the name before the year; the name from the pattern is too
+        ' long to move to, so the film is tagged where it is.
+        Dim harbor As String = Path.Combine(dir, "00-nfo4MPv3-The.Silent.Harbor.1080p.(2015)", "The.Silent.Harbor.1080p.(2015)")
+        Assert.Contains("<title>The Silent Harbor</title>", File.ReadAllText(harbor & ".nfo"))
+        Assert.Contains("'The.Silent.Harbor.1080p.(2015).nfo'", Identify(harbor & ".mkv"))
+    End Sub
 End Class

@@ -24,9 +24,11 @@ Public Module Program
         If proxyPort > 0 Then info.Environment("http_proxy") = "http://127.0.0.1:" & proxyPort
         Using p = Diagnostics.Process.Start(info)
             Dim err = p.StandardError.ReadToEndAsync
-            Dim output = p.StandardOutput.ReadToEnd
+            Dim output = p.StandardOutput.ReadToEndAsync
+            ' A program that hangs is stopped, so that its test fails instead of waiting for ever.
+            If Not p.WaitForExit(120000) Then p.Kill(True)
             p.WaitForExit()
-            Return output & err.Result
+            Return output.Result & err.Result
         End Using
     End Function
 

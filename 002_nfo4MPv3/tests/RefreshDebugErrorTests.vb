@@ -35,9 +35,12 @@ Public Class RefreshDebugErrorTests
     Public Sub DebugSavesWhatEachDatabaseReturned()
         Dim dir As String = TempDir(), cwd As String = TempDir()
         Video(Path.Combine(dir, "Harbor Lights", "Season 1", "Harbor Lights S01E01.mkv"), 2, "eng")
+        Video(Path.Combine(dir, "Copper Valley", "Season 2", "Copper Valley S02E01.mkv"), 2, "eng")
         Run(Install(), "--type:series --debug ""--folder:" & dir & """", Web.Port, cwd)
         Assert.Contains("<Name>Harbor Lights</Name>", File.ReadAllText(Path.Combine(cwd, "TMDB-EN-Harbor Lights.xml")))
         Assert.Contains("<DVD_Episode>1.0</DVD_Episode>", File.ReadAllText(Path.Combine(cwd, "TMDB-TVDB-Harbor Lights.xml")))
+        ' Each season of the series database has its own poster.
+        Assert.Contains("seasons/3002-2-poster.jpg", File.ReadAllText(Path.Combine(cwd, "TVDB-EN-Copper Valley.xml")))
     End Sub
 
     <Fact>

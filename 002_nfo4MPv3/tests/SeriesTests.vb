@@ -12,10 +12,13 @@ Public Class SeriesTests
         Video(Path.Combine(dir, "Harbor Lights", "Season 1", "Harbor Lights S01E02.mkv"), 2, "eng")
         Video(Path.Combine(dir, "Harbor Lights", "Season 1", "Harbor Lights S01E03E04.mkv"), 2, "eng")
         Video(Path.Combine(dir, "Harbor Lights", "Season 1", "Harbor Lights 105.mkv"), 2, "eng")
+        Video(Path.Combine(dir, "Harbor Lights", "Season 1", "Harbor Lights 12.mkv"), 2, "eng")
+        Video(Path.Combine(dir, "Harbor Lights", "Season 1", "Harbor Lights 2012.mkv"), 2, "eng")
         Video(Path.Combine(dir, "Copper Valley", "Season 1", "Copper Valley S01E01.mkv"), 2, "eng")
+        Video(Path.Combine(dir, "Copper Valley Mine", "Season 1", "Copper Valley Mine S01E02.mkv"), 2, "eng")
         Video(Path.Combine(dir, "extras", "Trailer.mkv"), 2, "eng")
         Dim output As String = Run(Install(), "--type:series ""--folder:" & dir & """", Web.Port)
-        Assert.Contains("2 found", output)
+        Assert.Contains("3 found", output)
 
         Dim season As String = Path.Combine(dir, "Harbor Lights", "Season 01")
         For Each name In {"Harbor Lights S01E02 The Lamp", "Harbor Lights S01E03E04 Fog", "Harbor Lights S01E05 Departure"}
@@ -28,6 +31,11 @@ Public Class SeriesTests
         Dim both As String = File.ReadAllText(Path.Combine(season, "Harbor Lights S01E03E04 Fog.nfo"))
         Assert.Contains("<title>Fog</title>", both)
         Assert.Contains("<title>The Wreck</title>", both)
+        ' English is asked for, so the film database's English plot stays.
+        Assert.Contains("<plot>A ship is lost in the fog.</plot>", both)
+        ' Two digits and a year name no episode; those files keep their names.
+        Assert.True(File.Exists(Path.Combine(season, "Harbor Lights 12.mkv")))
+        Assert.True(File.Exists(Path.Combine(season, "Harbor Lights 2012.mkv")))
         Assert.Contains("<dvd_episode>5.0</dvd_episode>", both)
         Dim tags As String = Extract(Path.Combine(season, "Harbor Lights S01E03E04 Fog.mkv"), "tags -")
         For Each expected In {"<TargetTypeValue>70</TargetTypeValue>", "<TargetTypeValue>60</TargetTypeValue>", "<String>Coast TV</String>", "<String>The Wreck</String>"}
@@ -41,6 +49,8 @@ Public Class SeriesTests
         ' Only the series database finds this one by name.
         Assert.Contains("<plot>Miners in a quiet valley", File.ReadAllText(Path.Combine(dir, "Copper Valley", "tvshow.nfo")))
         Assert.True(File.Exists(Path.Combine(dir, "Copper Valley", "Season 01", "Copper Valley S01E01 The Shaft.mkv")))
+        ' A show folder whose name starts with this one's is not part of it, and no show is found for it.
+        Assert.Equal({"Copper Valley Mine S01E02.mkv"}, Directory.GetFiles(Path.Combine(dir, "Copper Valley Mine"), "*", SearchOption.AllDirectories).Select(Function(f) Path.GetFileName(f)))
         Assert.Equal({"Trailer.mkv"}, Directory.GetFiles(Path.Combine(dir, "extras")).Select(Function(f) Path.GetFileName(f)))
     End Sub
 
