@@ -341,8 +341,8 @@ Module mTagging
         Application.DoEvents()
     End Sub
     ''' <summary>
-    ''' Returns an empty list for anything but .mkv and .mk3d, when MKVmerge.exe is missing, or when it fails
-    ''' to start.
+    ''' Returns an empty list for anything but .mkv and .mk3d, when MKVmerge.exe is missing, or when
+    ''' it fails to start.
     ''' </summary>
     Public Function SetMKVTag_Identify(ByVal strMKVFile As String) As List(Of String)
         SetMKVTag_Identify = New List(Of String)
