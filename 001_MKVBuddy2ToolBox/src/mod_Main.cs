@@ -2,7 +2,6 @@ using System;
 using System.Collections;
 using System.Collections.ObjectModel;
 using System.Linq;
-using System.Text;
 using System.Diagnostics;
 using System.Security.Principal;
 using System.IO;
@@ -18,8 +17,6 @@ namespace MKV_Buddy2___ToolBox
         private static DateTime dtStartTime;
         private static long lngMeteorite_SegmentSize;
         private static readonly ReadOnlyCollection<string> Cli = MyProject.Application.CommandLineArgs;
-        private static StringBuilder sortOutput = null;
-        private static int numOutputLines = 0;
         private static double dblFFMPEG_Duration = -1;
         private static cls_CLI cCLI = new cls_CLI();
         private static string strLine = "";
@@ -156,7 +153,7 @@ namespace MKV_Buddy2___ToolBox
             string strFilename = Path.GetFileName(cCLI.Filename).ToLower();
             // Tools not listed are passed through unchanged and never yield a progress line, since
             // their Type stays empty.
-            switch (strFilename ?? "")
+            switch (strFilename)
             {
                 case "handbrakecli.exe":
                     {
@@ -200,9 +197,9 @@ namespace MKV_Buddy2___ToolBox
 
             // Parsers set Type for every line, so each line of a known tool gets a progress line,
             // even without a new percent.
-            if ((cOP.Type ?? "") != "")
+            if (cOP.Type != "")
             {
-                long lngRuntime = DateAndTime.DateDiff(DateInterval.Second, dtStartTime, DateAndTime.Now, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1);
+                long lngRuntime = DateAndTime.DateDiff(DateInterval.Second, dtStartTime, DateAndTime.Now);
                 cOP.Runtime = FormatSeconds(lngRuntime);
                 if (cOP.Percent_Value > 0)
                 {
@@ -220,7 +217,7 @@ namespace MKV_Buddy2___ToolBox
                 objArray.Add(cOP.FPS);
                 // A line is printed only when it differs from the last one printed, so repeated
                 // identical progress is suppressed.
-                if ((strLine ?? "") != (string.Join(cOP.Seperator, (string[])objArray.ToArray(typeof(string)))))
+                if (strLine != string.Join(cOP.Seperator, (string[])objArray.ToArray(typeof(string))))
                 {
                     strLine = string.Join(cOP.Seperator, (string[])objArray.ToArray(typeof(string)));
                     Console.WriteLine("#" + cOP.Seperator + strLine);
@@ -234,7 +231,7 @@ namespace MKV_Buddy2___ToolBox
             if (strLine.ToLower().StartsWith("encoding: task"))
             {
                 cOP.Percent = GetIndexOf(strLine, ",", " ").Replace(".", ",");
-                if (Information.IsNumeric((object)cOP.Percent))
+                if (Information.IsNumeric(cOP.Percent))
                 {
                     cOP.Percent_Value = double.Parse(cOP.Percent.Replace(",", "."), System.Globalization.CultureInfo.InvariantCulture);
                 }
@@ -253,7 +250,7 @@ namespace MKV_Buddy2___ToolBox
                 // Substring(10) skips the "Progress: " prefix; a shorter line starting with
                 // "progress" throws here.
                 cOP.Percent = strLine.Substring(10).Replace("%", "").Trim();
-                if (Information.IsNumeric((object)cOP.Percent))
+                if (Information.IsNumeric(cOP.Percent))
                 {
                     cOP.Percent_Value = Conversions.ToDouble(cOP.Percent);
                 }
@@ -268,7 +265,7 @@ namespace MKV_Buddy2___ToolBox
             if (strLine.ToLower().StartsWith("progress"))
             {
                 cOP.Percent = strLine.Substring(10).Replace("%", "").Trim();
-                if (Information.IsNumeric((object)cOP.Percent))
+                if (Information.IsNumeric(cOP.Percent))
                 {
                     cOP.Percent_Value = Conversions.ToDouble(cOP.Percent);
                 }
@@ -280,49 +277,38 @@ namespace MKV_Buddy2___ToolBox
         private static cls_OutPut cli_ffmpeg(string strLine, cls_OutPut cOP)
         {
             cOP.Type = "REMUX";
-            bool bolTrue = true;
-            switch (bolTrue)
+            if (strLine.Trim().StartsWith("DURATION-eng    :"))
             {
-                case bool _ when bolTrue == strLine.Trim().StartsWith("DURATION-eng    :"):
-                    {
-                        // Only the first duration seen is kept, so later stream durations do not
-                        // replace the total.
-                        if (dblFFMPEG_Duration == -1.0d)
-                        {
-                            dblFFMPEG_Duration = GetMinutes(GetIndexOf(strLine, ":", "."));
-                        }
+                // Only the first duration seen is kept, so later stream durations do not
+                // replace the total.
+                if (dblFFMPEG_Duration == -1.0d)
+                {
+                    dblFFMPEG_Duration = GetMinutes(GetIndexOf(strLine, ":", "."));
+                }
+            }
+            else if (strLine.Trim().StartsWith("Duration:"))
+            {
+                if (dblFFMPEG_Duration == -1.0d)
+                {
+                    dblFFMPEG_Duration = GetMinutes(GetIndexOf(strLine, ":", "."));
+                }
+            }
+            else if (strLine.ToLower().StartsWith("frame="))
+            {
+                if (dblFFMPEG_Duration > -1.0d)
+                {
+                    string strTime = GetIndexOf(strLine, "time=", ".");
+                    // Percent is elapsed time over total duration, both in minutes.
+                    // Example: time=00:30:00 of a 01:30:00 duration gives 33.33.
+                    // GetIndexOf cuts at the first ".", dropping fractions of a second.
+                    cOP.Percent = Strings.Format(100.0d / dblFFMPEG_Duration * GetMinutes(strTime), "##0.00");
+                }
+                else
+                {
+                    cOP.Percent = "0";
+                }
 
-                        break;
-                    }
-
-                case bool _ when bolTrue == strLine.Trim().StartsWith("Duration:"):
-                    {
-                        if (dblFFMPEG_Duration == -1.0d)
-                        {
-                            dblFFMPEG_Duration = GetMinutes(GetIndexOf(strLine, ":", "."));
-                        }
-
-                        break;
-                    }
-
-                case bool _ when bolTrue == strLine.ToLower().StartsWith("frame="):
-                    {
-                        if (dblFFMPEG_Duration > -1.0d)
-                        {
-                            string strTime = GetIndexOf(strLine, "time=", ".");
-                            // Percent is elapsed time over total duration, both in minutes.
-                            // Example: time=00:30:00 of a 01:30:00 duration gives 33.33.
-                            // GetIndexOf cuts at the first ".", dropping fractions of a second.
-                            cOP.Percent = Strings.Format(100.0d / dblFFMPEG_Duration * GetMinutes(strTime), "##0.00");
-                        }
-                        else
-                        {
-                            cOP.Percent = "0";
-                        }
-
-                        cOP.Percent_Value = Conversions.ToDouble(cOP.Percent);
-                        break;
-                    }
+                cOP.Percent_Value = Conversions.ToDouble(cOP.Percent);
             }
 
             return cOP;
@@ -331,30 +317,22 @@ namespace MKV_Buddy2___ToolBox
         private static cls_OutPut cli_meteorite(string strLine, cls_OutPut cOP)
         {
             cOP.Type = "REPAIR";
-            bool bolTrue = true;
-            switch (bolTrue)
+            if (strLine.ToLower().StartsWith("segment size:"))
             {
-                case bool _ when bolTrue == strLine.ToLower().StartsWith("segment size:"):
+                // Substring(13) skips "segment size:"; the rest must parse as a whole
+                // number, or the conversion throws.
+                lngMeteorite_SegmentSize = Conversions.ToLong(strLine.Substring(13));
+            }
+            else if (strLine.ToLower().StartsWith("cluster "))
+            {
+                string strNow = GetIndexOf(strLine, "on byte ", " ");
+                if (Information.IsNumeric(strNow))
                 {
-                        // Substring(13) skips "segment size:"; the rest must parse as a whole
-                        // number, or the conversion throws.
-                        lngMeteorite_SegmentSize = Conversions.ToLong(strLine.Substring(13));
-                        break;
-                    }
-
-                case bool _ when bolTrue == strLine.ToLower().StartsWith("cluster "):
-                    {
-                        string strNow = GetIndexOf(strLine, "on byte ", " ");
-                        if (Information.IsNumeric(strNow))
-                        {
-                            // Percent is the current byte position over the segment size; if no
-                            // segment size was read yet the division is by zero.
-                            cOP.Percent = Strings.Format(100.0d / lngMeteorite_SegmentSize * Conversions.ToDouble(strNow), "##0.00");
-                            cOP.Percent_Value = Conversions.ToDouble(cOP.Percent);
-                        }
-
-                        break;
-                    }
+                    // Percent is the current byte position over the segment size; if no
+                    // segment size was read yet the division is by zero.
+                    cOP.Percent = Strings.Format(100.0d / lngMeteorite_SegmentSize * Conversions.ToDouble(strNow), "##0.00");
+                    cOP.Percent_Value = Conversions.ToDouble(cOP.Percent);
+                }
             }
 
             return cOP;
@@ -384,7 +362,7 @@ namespace MKV_Buddy2___ToolBox
             int intIndex = strVal.IndexOf(strStart);
             if (intIndex > -1)
             {
-                if (includeStartLength == true)
+                if (includeStartLength)
                     intIndex += strStart.Length;
                 strVal = strVal.Substring(intIndex).Trim();
                 if (strVal.IndexOf(strEnde) > -1)
@@ -405,10 +383,8 @@ namespace MKV_Buddy2___ToolBox
                 // yield an empty string.
                 return DateTime.FromOADate(nSeconds / 86400.0d).ToString(sFormat);
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
-                ProjectData.ClearProjectError();
                 return "";
             }
         }
@@ -420,7 +396,7 @@ namespace MKV_Buddy2___ToolBox
             strArguments = " " + strArguments;
             if (strArguments.ToLower().IndexOf(" " + strSearchPart.ToLower()) > -1)
             {
-                strNow = strArguments.Substring(checked(strArguments.ToLower().IndexOf(" " + strSearchPart.ToLower()) + strSearchPart.Length + 1)).Trim();
+                strNow = strArguments.Substring(strArguments.ToLower().IndexOf(" " + strSearchPart.ToLower()) + strSearchPart.Length + 1).Trim();
                 if (strNow.StartsWith("\""))
                 {
                     strNow = strNow.TrimStart('"');
@@ -463,10 +439,8 @@ namespace MKV_Buddy2___ToolBox
                     // tool; write failures are swallowed so logging never stops the run.
                     MyProject.Computer.FileSystem.WriteAllText(Path.GetFileNameWithoutExtension(cCLI.Filename).ToLower() + ".cli.txt", strText + "\r\n", Append);
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex);
-                    ProjectData.ClearProjectError();
                 }
             }
         }
