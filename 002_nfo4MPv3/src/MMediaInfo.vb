@@ -56,12 +56,9 @@ Module MMediaInfo
 
                     mVideo.mv3D = True
 
-                    Dim id As Boolean = True
-
-                    ' Comparing True with StartsWith amounts to testing StartsWith itself.
                     ' Top-bottom is checked before side, and any other layout leaves mvLayout
                     ' unset.
-                    If id = V_MultiView_Layout.ToLower.StartsWith("top-bottom") Then
+                    If V_MultiView_Layout.ToLower.StartsWith("top-bottom") Then
                         ' A top-bottom frame up to 1080 lines high holds two half-height views,
                         ' e.g. two 540-line views in 1920x1080.
                         If Vi_Height <= 1080 Then
@@ -70,7 +67,7 @@ Module MMediaInfo
                             mVideo.mvLayout = eVideo_Mediainfo_Layout.Top_and_Bottom
                         End If
 
-                    ElseIf id = V_MultiView_Layout.ToLower.StartsWith("side") Then
+                    ElseIf V_MultiView_Layout.ToLower.StartsWith("side") Then
                         If Vi_Width <= 1920 Then
                             mVideo.mvLayout = eVideo_Mediainfo_Layout.Half_Side_by_Side
                         Else

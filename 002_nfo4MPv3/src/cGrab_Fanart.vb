@@ -36,7 +36,7 @@ Class cGrab_Fanart
                 If Images.ClearArt = "" Then Images.ClearArt = GetBestFanart(TVSHow.List.Hdclearart, strLanguage)
                 If Images.ClearArt = "" Then Images.ClearArt = GetBestFanart(TVSHow.List.Clearart, strLanguage)
 
-                If Images.ClearLogo = "" Then Images.ClearLogo = GetBestFanart(TVSHow.List.HdTListvlogo, strLanguage)
+                If Images.ClearLogo = "" Then Images.ClearLogo = GetBestFanart(TVSHow.List.Hdtvlogo, strLanguage)
                 If Images.ClearLogo = "" Then Images.ClearLogo = GetBestFanart(TVSHow.List.Clearlogo, strLanguage)
 
                 If Images.Fanart = "" Then Images.Fanart = GetBestFanart(TVSHow.List.Showbackground, strLanguage)

@@ -87,8 +87,6 @@ Class cGrab_TMDB_TVShows
         MMain.Status("Grabbing on TMDB...", True)
         Dim xSerie As TvShow = Get_TVShow(ID, strLanguage)
 
-        video = New cVideo
-
         video.Name = xSerie.Name
         video.Plot = xSerie.Overview
 
@@ -118,7 +116,7 @@ Class cGrab_TMDB_TVShows
             video.Genres.Add(genre.Name)
         Next
 
-        Dim OwnCert As String = ""
+        Dim CertificationEN As String = ""
 
         ' The country code is compared to the language code, so this matches only where the two
         ' are spelled alike, e.g. "de". If several entries match, the last one wins.
@@ -128,13 +126,13 @@ Class cGrab_TMDB_TVShows
             End If
 
             If certification.Iso_3166_1.ToLower = "en" Or certification.Iso_3166_1.ToLower = "us" Then
-                OwnCert = certification.Rating
+                CertificationEN = certification.Rating
             End If
         Next
 
         ' An unset Certification also equals "" in VB, so the "en"/"us" rating fills in whenever
         ' no country matched.
-        If video.Certification = "" Then video.Certification = OwnCert
+        If video.Certification = "" Then video.Certification = CertificationEN
 
         video.Credits.Cast = GetCredits_TVShow(xSerie.Credits.Cast)
 
@@ -198,7 +196,6 @@ Class cGrab_TMDB_TVShows
     End Function
 
     Private Function Get_TVShow(ID As String, strLanguage As String) As TvShow
-        Dim xTVShow As New TvShow
         Return SetValues(Client.GetTvShowAsync(ID, TvShowMethods.Credits Or TvShowMethods.Images Or TvShowMethods.ExternalIds Or TvShowMethods.ContentRatings, strLanguage).Result)
     End Function
     Private Function Get_TVSeason(ID As String, intSeasonNumber As Integer, strLanguage As String) As sTVSeason_Results

@@ -126,12 +126,12 @@ Class cGrab_TVDB
         MMain.Status("Searching on TVDB...", True)
 
         Dim tmpReturn As New List(Of cResult_SearchVideo)
-        Dim outMovie As TheTVDBSharp.Models.Series = Nothing
+        Dim outSeries As TheTVDBSharp.Models.Series = Nothing
         Try
             ' A negative ID makes CUInt throw, and the Catch turns that into an empty list.
-            outMovie = Client.GetSeries(CUInt(ID), GetLanguage(strLanguage), True).GetAwaiter().GetResult()
+            outSeries = Client.GetSeries(CUInt(ID), GetLanguage(strLanguage), True).GetAwaiter().GetResult()
             Dim result As New cResult_SearchVideo
-            result.Name = outMovie.Title
+            result.Name = outSeries.Title
             result.ID = ID.ToString
             result.Database = eDatabases.TVDB
 
@@ -274,7 +274,7 @@ Class cGrab_TVDB
 
             ' For a banner with no language, the nullable comparison gives Nothing, which If
             ' treats as False, so that banner is skipped.
-            If CType(BannerImage.Language, Int32?) = GetLanguage(strLanguage) Then
+            If BannerImage.Language = GetLanguage(strLanguage) Then
                 If BannerType = eBannerType.Season AndAlso TypeOf BannerImage Is TheTVDBSharp.Models.SeasonBanner AndAlso CType(BannerImage, TheTVDBSharp.Models.SeasonBanner).Season = intSeason Then
                     tmpBanner.RemotePath = SetImage(BannerImage.RemotePath)
                     tmpBanner.Language = BannerImage.Language.ToString
@@ -355,22 +355,22 @@ Class cGrab_TVDB
         ' requested as "us".
         Dim strURL As String = String.Format("http://thetvdb.com/api/{0}/series/{1}/all/{2}.xml", ApiKey,
                                              out_Video.idTVDB, strLanguage)
-        Dim xmlDocument1 As New XmlDocument
+        Dim xmlDoc As New XmlDocument
         ' With no resolver, external DTDs and entities referenced by the downloaded XML are not
         ' fetched.
-        xmlDocument1.XmlResolver = Nothing
+        xmlDoc.XmlResolver = Nothing
         Dim strXML As String = MMain.Download(strURL)
         If strXML <> "" Then
             Try
                 ' Parse errors are swallowed. The document then has no Data node, and the video
                 ' comes back unchanged.
-                xmlDocument1.LoadXml(strXML)
+                xmlDoc.LoadXml(strXML)
             Catch ex As Exception
 
             End Try
 
-            If Not IsNothing(xmlDocument1.SelectSingleNode("Data")) Then
-                For Each xmlNode As XmlNode In xmlDocument1.SelectSingleNode("Data").ChildNodes
+            If Not IsNothing(xmlDoc.SelectSingleNode("Data")) Then
+                For Each xmlNode As XmlNode In xmlDoc.SelectSingleNode("Data").ChildNodes
                     ' Element names are compared lower-cased, so "Episode" in any casing counts.
                     If xmlNode.Name.ToLower = "episode" Then
                         Dim epID As Int32 = 0

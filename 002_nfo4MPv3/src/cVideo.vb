@@ -2,7 +2,6 @@ Imports System.Xml.Serialization
 Imports System.Drawing
 Imports TMDbLib
 Imports FanartTv
-Imports nfo4MPv3.TheTVDB
 Imports System.Web
 Imports TMDbLib.Objects.Search
 

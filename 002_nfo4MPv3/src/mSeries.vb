@@ -20,8 +20,7 @@ Module mSeries
     ToDoTVShow.loSerien_Dateien.Sort()
     ToDoTVShow.loSerien_Ordner.Sort()
 
-    Dim lo = New List(Of String)
-    lo = ToDoTVShow.loSerien_Dateien.Select(Function(x) x.Clone).Cast(Of String).ToList
+    Dim lo = ToDoTVShow.loSerien_Dateien.ToList
     ToDoTVShow.loSerien_Dateien.Clear()
     For Each strFile In lo
       For Each strType In Einst.FileExtensions
@@ -32,7 +31,7 @@ Module mSeries
       Next
     Next
 
-    lo = ToDoTVShow.loSerien_Ordner.Select(Function(x) x.Clone).Cast(Of String).ToList
+    lo = ToDoTVShow.loSerien_Ordner.ToList
     ToDoTVShow.loSerien_Ordner.Clear()
 
     For Each strDir In lo
@@ -62,8 +61,7 @@ Module mSeries
       End If
     End If
 
-    Dim iCount = ToDoTVShow.loSerien_Ordner.Count
-    Status(iCount & " found", True)
+    Status(ToDoTVShow.loSerien_Ordner.Count & " found", True)
 
     Dim i As Integer = 1
     Stat.OnePercent = 100 / ToDoTVShow.loSerien_Ordner.Count
@@ -133,11 +131,11 @@ Module mSeries
         End If
         ' Only the first result is processed, because the loop always exits at the end. An ID of
         ' "0" or a failed detail fetch stops processing of this show.
-        For Each most In loSuchergebnis
-          If most.ID = "0" Then
+        For Each searchResult In loSuchergebnis
+          If searchResult.ID = "0" Then
             Exit For
           End If
-          Dim TVShow = GetTVShow(most, ToDoTVShow.Language)
+          Dim TVShow = GetTVShow(searchResult, ToDoTVShow.Language)
           If IsNothing(TVShow) Then
             Exit For
           End If
@@ -282,12 +280,12 @@ Module mSeries
         Dim strXML As String = ""
 
         For Each strEpisode In strEpisodes
-          For Each te In TVShow.Seasons
-            If CInt(strSeasons) = te.SeasonNumber Then
-              For Each etha In te.Episodes
-                If CInt(strEpisode) = etha.EpisodeNumber Then
-                  TVShow.SelectedSeason = te.SeasonNumber
-                  TVShow.SelectedEpisode = etha.EpisodeNumber
+          For Each season In TVShow.Seasons
+            If CInt(strSeasons) = season.SeasonNumber Then
+              For Each episode In season.Episodes
+                If CInt(strEpisode) = episode.EpisodeNumber Then
+                  TVShow.SelectedSeason = season.SeasonNumber
+                  TVShow.SelectedEpisode = episode.EpisodeNumber
                   TVShow.MediaInfo = New cVideo_Mediainfo
                   ' Media info is read only when the .nfo will be written. Otherwise the episode
                   ' gets an empty cVideo_Mediainfo.
@@ -295,11 +293,11 @@ Module mSeries
                     TVShow.MediaInfo = GetMediaInfo(strFile)
                   End If
                   Dim strTempNFO = Path.GetTempFileName
-                  ErzeugeNFO(TVShow, eXML_Typ.episodedetails, te, etha, blSerie).Save(strTempNFO)
+                  ErzeugeNFO(TVShow, eXML_Typ.episodedetails, season, episode, blSerie).Save(strTempNFO)
                   strXML = strXML & IO.File.ReadAllText(strTempNFO) & ControlChars.NewLine
                   DeleteFile(strTempNFO)
-                  DownloadImages(te.Images, Path.GetDirectoryName(strFile), False, strFile)
-                  DownloadImages(etha.Images, Path.GetDirectoryName(strFile), False, strFile)
+                  DownloadImages(season.Images, Path.GetDirectoryName(strFile), False, strFile)
+                  DownloadImages(episode.Images, Path.GetDirectoryName(strFile), False, strFile)
                 End If
               Next
             End If

@@ -73,7 +73,7 @@ Module mTagging
         ' mapped to configured names instead. When both a .jpg and a .png exist, both are listed.
         For Each pi In GetType(cMedia_Images).GetProperties
             Dim s As String = pi.Name.ToLower
-            Select Case pi.Name.ToString.ToLower
+            Select Case pi.Name.ToLower
                 Case "fanart"
                     s = IO.Path.GetFileNameWithoutExtension(Einst.FileBackdrop)
                 Case "movieset_poster"
@@ -102,7 +102,6 @@ Module mTagging
         Dim docTAG As New Xml.XmlDocument
         Dim addMKVToXMLElement As Xml.XmlElement = docTAG.CreateElement("Tag")
         Dim addToXMLElement As Xml.XmlElement = docTAG.CreateElement("Targets")
-        Dim tvdbElement As Xml.XmlElement = docTAG.CreateElement("TargetTypeValue")
         docTAG.AppendChild(addMKVToXMLElement)
         addMKVToXMLElement.AppendChild(addToXMLElement)
 
@@ -304,8 +303,8 @@ Module mTagging
     End Sub
 
     Private Sub SetMKVTag_Process(ByVal strFilename As String, ByVal strAttachment As String)
-        Dim x86tvp As New Process
-        With x86tvp.StartInfo
+        Dim toolProcess As New Process
+        With toolProcess.StartInfo
             .UseShellExecute = False
             .RedirectStandardOutput = True
             .RedirectStandardError = True
@@ -314,19 +313,19 @@ Module mTagging
             .CreateNoWindow = True
             .WindowStyle = ProcessWindowStyle.Hidden
         End With
-        x86tvp.Start()
+        toolProcess.Start()
         ' The handlers exist before BeginOutputReadLine and BeginErrorReadLine start raising
         ' events. Reading both streams keeps the tool from blocking on a full pipe while
         ' WaitForExit waits.
-        AddHandler x86tvp.ErrorDataReceived, AddressOf TrueImageStdOutputHandler
-        AddHandler x86tvp.OutputDataReceived, AddressOf TrueImageStdOutputHandler
-        x86tvp.BeginOutputReadLine()
-        x86tvp.BeginErrorReadLine()
-        x86tvp.WaitForExit()
-        If x86tvp.HasExited = True Then
-            x86tvp.CancelErrorRead()
-            x86tvp.CancelOutputRead()
-            x86tvp.Close()
+        AddHandler toolProcess.ErrorDataReceived, AddressOf TrueImageStdOutputHandler
+        AddHandler toolProcess.OutputDataReceived, AddressOf TrueImageStdOutputHandler
+        toolProcess.BeginOutputReadLine()
+        toolProcess.BeginErrorReadLine()
+        toolProcess.WaitForExit()
+        If toolProcess.HasExited = True Then
+            toolProcess.CancelErrorRead()
+            toolProcess.CancelOutputRead()
+            toolProcess.Close()
         End If
         ' Blocks the calling thread after every run. DoEvents then lets the UI process pending
         ' messages.
@@ -337,7 +336,6 @@ Module mTagging
     ''' Discards each line. The lines are read only to drain the pipes.
     ''' </summary>
     Private Sub TrueImageStdOutputHandler(ByVal sender As Object, ByVal e As System.Diagnostics.DataReceivedEventArgs)
-        Dim errLine As String = e.Data
         Application.DoEvents()
     End Sub
     ''' <summary>
@@ -349,25 +347,25 @@ Module mTagging
         Dim tmp_extension As String = IO.Path.GetExtension(strMKVFile).ToLower
         If tmp_extension <> ".mkv" AndAlso tmp_extension <> ".mk3d" Then Exit Function
         If IO.File.Exists(IO.Path.Combine(Einst.MKVToolNixPath, "MKVmerge.exe")) = True Then
-            Dim x86tvp As New Process
-            x86tvp.StartInfo.UseShellExecute = False
-            x86tvp.StartInfo.RedirectStandardOutput = True
-            x86tvp.StartInfo.RedirectStandardError = True
-            x86tvp.StartInfo.StandardOutputEncoding = System.Text.Encoding.UTF8
-            x86tvp.StartInfo.StandardErrorEncoding = System.Text.Encoding.UTF8
-            x86tvp.StartInfo.CreateNoWindow = True
-            x86tvp.StartInfo.FileName = IO.Path.Combine(Einst.MKVToolNixPath, "MKVmerge.exe")
+            Dim toolProcess As New Process
+            toolProcess.StartInfo.UseShellExecute = False
+            toolProcess.StartInfo.RedirectStandardOutput = True
+            toolProcess.StartInfo.RedirectStandardError = True
+            toolProcess.StartInfo.StandardOutputEncoding = System.Text.Encoding.UTF8
+            toolProcess.StartInfo.StandardErrorEncoding = System.Text.Encoding.UTF8
+            toolProcess.StartInfo.CreateNoWindow = True
+            toolProcess.StartInfo.FileName = IO.Path.Combine(Einst.MKVToolNixPath, "MKVmerge.exe")
             ' English output keeps the text matched below stable.
-            x86tvp.StartInfo.Arguments = "--identify --ui-language en """ & strMKVFile & """"
+            toolProcess.StartInfo.Arguments = "--identify --ui-language en """ & strMKVFile & """"
             Try
-                x86tvp.Start()
+                toolProcess.Start()
             Catch ex As Exception
                 Exit Function
             End Try
             ' The output is lowercased, so the returned names are lowercase.
-            Dim ressl As String() = x86tvp.StandardOutput.ReadToEnd().Replace(vbCr, "").ToLower.Split(Chr(10))
-            For i As Integer = 0 To ressl.Length - 1
-                Dim strLine As String = ressl(i)
+            Dim outputLines As String() = toolProcess.StandardOutput.ReadToEnd().Replace(vbCr, "").ToLower.Split(Chr(10))
+            For i As Integer = 0 To outputLines.Length - 1
+                Dim strLine As String = outputLines(i)
                 Select Case True
                     Case strLine.ToLower.StartsWith("attachment id")
                         Dim tmp_size As Integer = 0
@@ -382,8 +380,8 @@ Module mTagging
                         SetMKVTag_Identify.Add(strLine)
                 End Select
             Next
-            x86tvp.WaitForExit()
-            x86tvp.Close()
+            toolProcess.WaitForExit()
+            toolProcess.Close()
         End If
     End Function
 

@@ -108,28 +108,28 @@ Module mXML
         ' Every cast member yields an actor element, even one that stays empty. Each child is
         ' added only when its field is non-empty.
         If Not IsNothing(Video.Credits.Cast) AndAlso Video.Credits.Cast.Count > 0 Then
-            For Each credit_guest As cVideo_Credits_Cast In Video.Credits.Cast
+            For Each credit_cast As cVideo_Credits_Cast In Video.Credits.Cast
                 Dim actor As XmlElement = xmlSave.CreateElement("actor")
                 Dim name As XmlElement = xmlSave.CreateElement("name")
                 Dim role As XmlElement = xmlSave.CreateElement("role")
                 Dim thumb As XmlElement = xmlSave.CreateElement("thumb")
 
-                Dim text_name As XmlText = xmlSave.CreateTextNode(credit_guest.Name)
-                Dim text_role As XmlText = xmlSave.CreateTextNode(credit_guest.Character)
-                Dim text_thumb As XmlText = xmlSave.CreateTextNode(credit_guest.Thumb)
+                Dim text_name As XmlText = xmlSave.CreateTextNode(credit_cast.Name)
+                Dim text_role As XmlText = xmlSave.CreateTextNode(credit_cast.Character)
+                Dim text_thumb As XmlText = xmlSave.CreateTextNode(credit_cast.Thumb)
 
                 xmlSave.DocumentElement.AppendChild(actor)
-                If Not credit_guest.Name = "" Then
+                If Not credit_cast.Name = "" Then
                     actor.AppendChild(name)
                     name.AppendChild(text_name)
                 End If
 
-                If Not credit_guest.Character = "" Then
+                If Not credit_cast.Character = "" Then
                     actor.AppendChild(role)
                     role.AppendChild(text_role)
                 End If
 
-                If Not credit_guest.Thumb = "" Then
+                If Not credit_cast.Thumb = "" Then
                     actor.AppendChild(thumb)
                     thumb.AppendChild(text_thumb)
                 End If

@@ -69,8 +69,7 @@ Namespace FanartTv.TV
         Public Property Clearart As List(Of Types.TvArt)
         Public Property Hdclearart As List(Of Types.TvArt)
         Public Property Clearlogo As List(Of Types.TvArt)
-        <JsonProperty("hdtvlogo")>
-        Public Property HdTListvlogo As List(Of Types.TvArt)
+        Public Property Hdtvlogo As List(Of Types.TvArt)
         Public Property Showbackground As List(Of Types.TvImage)
         Public Property Tvbanner As List(Of Types.TvArt)
         Public Property Tvposter As List(Of Types.TvArt)
