@@ -33,10 +33,9 @@ namespace MKV_Buddy2___ToolBox
             GetCli("--filename:", ref cCLI.Filename);
             GetCli("--arguments:", ref cCLI.Arguments);
             GetCli("--inputfile:", ref cCLI.Inputfile);
-            string toFind = "--debug";
             string strCLI;
             string strArguments = "";
-            bolDebug = GetCli(toFind, ref strArguments);
+            bolDebug = GetCli("--debug", ref strArguments);
             strCLI = "Vorher\r\nFilename : " + cCLI.Filename + "\r\nArguments: " + cCLI.Arguments + "\r\nInputfile: " + cCLI.Inputfile + "\r\n-------------------------------\r\n" + "Nachher\r\n";
 
             // A backslash-escaped single quote is parked as "þ" so the next step can turn the
@@ -462,9 +461,9 @@ namespace MKV_Buddy2___ToolBox
             var frame = new StackTrace(ex, true).GetFrame(0);
             var wp = new WindowsPrincipal(WindowsIdentity.GetCurrent());
             string user = wp.Identity.Name.Substring(wp.Identity.Name.IndexOf("\\", StringComparison.Ordinal) + 1);
-            string time = DateAndTime.Now.ToLongDateString() + ", " + DateAndTime.Now.ToLongTimeString() + "\r\n" + "Computer:   " + MyProject.Computer.Name + @"\" + user + "\r\n" + "Source:     " + ex.Source + "\r\n" + "TargetSite: " + ex.TargetSite + "\r\n" + "Message:    " + ex.Message + "\r\n" + "StackTrace: " + "\r\n" + ex.StackTrace + "\r\n" + "ErrorLine:  " + frame.GetFileLineNumber() + "\r\n" + Strings.StrDup(80, "-") + "\r\n" + "\r\n";
+            string msg = DateAndTime.Now.ToLongDateString() + ", " + DateAndTime.Now.ToLongTimeString() + "\r\n" + "Computer:   " + MyProject.Computer.Name + @"\" + user + "\r\n" + "Source:     " + ex.Source + "\r\n" + "TargetSite: " + ex.TargetSite + "\r\n" + "Message:    " + ex.Message + "\r\n" + "StackTrace: " + "\r\n" + ex.StackTrace + "\r\n" + "ErrorLine:  " + frame.GetFileLineNumber() + "\r\n" + Strings.StrDup(80, "-") + "\r\n" + "\r\n";
             // Crash records are appended, so the log grows across runs.
-            MyProject.Computer.FileSystem.WriteAllText("Fehlerprotokoll.log", time, true);
+            MyProject.Computer.FileSystem.WriteAllText("Fehlerprotokoll.log", msg, true);
         }
     }
 }
