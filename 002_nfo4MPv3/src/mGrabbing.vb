@@ -332,25 +332,25 @@ Module mGrabbing
 
     ''' <summary>
     ''' Copies into Video2 the seasons and episodes of Video1 it lacks, matched by number, and
-    ''' returns Video2. isFound and isFoundEpisode are True when no match exists.
+    ''' returns Video2.
     ''' </summary>
     Private Function AddMissingSeasonEpisode(ByVal Video1 As cVideo, ByVal Video2 As cVideo) As cVideo
         For intSeason1 As Integer = 0 To Video1.Seasons.Count - 1
-            Dim isFound As Boolean = True
+            Dim isMissing As Boolean = True
             For intSeason2 As Integer = 0 To Video2.Seasons.Count - 1
                 Dim season1 As cVideo_Season = Video1.Seasons(intSeason1)
                 Dim season2 As cVideo_Season = Video2.Seasons(intSeason2)
                 If season1.SeasonNumber = season2.SeasonNumber Then
-                    isFound = False
+                    isMissing = False
                     For intEpisode1 As Integer = 0 To season1.Episodes.Count - 1
-                        Dim isFoundEpisode As Boolean = True
+                        Dim isMissingEpisode As Boolean = True
                         For intEpisode2 As Integer = 0 To season2.Episodes.Count - 1
                             If season1.Episodes.Item(intEpisode1).EpisodeNumber = season2.Episodes.Item(intEpisode2).EpisodeNumber Then
-                                isFoundEpisode = False
+                                isMissingEpisode = False
                                 Exit For
                             End If
                         Next
-                        If isFoundEpisode Then
+                        If isMissingEpisode Then
                             Try
                                 ' The episode is placed at its index in Video1. If that index is
                                 ' past the end of season2, Insert throws and the episode is
@@ -364,7 +364,7 @@ Module mGrabbing
                     Exit For
                 End If
             Next
-            If isFound Then
+            If isMissing Then
                 Video2.Seasons.Insert(intSeason1, Video1.Seasons.Item(intSeason1))
             End If
         Next

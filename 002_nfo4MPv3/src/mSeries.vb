@@ -276,7 +276,7 @@ Module mSeries
         End If
         MKVTag.Episode = ""
 
-        Dim blSerie As Boolean = False
+        Dim bolAppend As Boolean = False
         Dim strXML As String = ""
 
         For Each strEpisode In strEpisodes
@@ -293,7 +293,7 @@ Module mSeries
                     TVShow.MediaInfo = GetMediaInfo(strFile)
                   End If
                   Dim strTempNFO = Path.GetTempFileName
-                  ErzeugeNFO(TVShow, eXML_Typ.episodedetails, season, episode, blSerie).Save(strTempNFO)
+                  ErzeugeNFO(TVShow, eXML_Typ.episodedetails, season, episode, bolAppend).Save(strTempNFO)
                   strXML = strXML & IO.File.ReadAllText(strTempNFO) & ControlChars.NewLine
                   DeleteFile(strTempNFO)
                   DownloadImages(season.Images, Path.GetDirectoryName(strFile), False, strFile)
@@ -304,7 +304,7 @@ Module mSeries
           Next
           ' This is False only while the first episode number is handled, so later entries of a
           ' multi-episode file are built with it set.
-          blSerie = True
+          bolAppend = True
         Next
         ' With NFO refresh on, the .nfo is rewritten. Otherwise an existing one is kept.
         If IO.File.Exists(NFO_Name) AndAlso doRefresh.NFO Then
